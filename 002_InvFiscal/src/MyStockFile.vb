@@ -37,7 +37,8 @@ Public Class MyStockFile
         Dim serializer = New System.Xml.Serialization.XmlSerializer(GetType(StockFile))
 
         Try
-            writer = New IO.StreamReader(FullNameXml)
+            ' The file is read in ISO-8859-1, the encoding WriteXML writes it in.
+            writer = New IO.StreamReader(FullNameXml, Text.Encoding.GetEncoding(28591))
             ' Dados is replaced only after a successful parse, so a failed read keeps the previous
             ' data.
             m_dados = serializer.Deserialize(writer)
