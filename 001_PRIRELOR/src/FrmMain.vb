@@ -61,9 +61,10 @@ Partial Public Class FrmMain
                 'Alterar Conteúdo
                 Editor.LoadFile(FullNameXml, RichTextBoxStreamType.PlainText)
                 ' This swaps the serializer's default root element for one carrying the
-                ' authority's namespace and a version attribute. If the serializer output differs
-                ' in any character, the text is left unchanged.
+                ' authority's namespace and a version attribute. Mono's serializer writes xmlns:xsd
+                ' before xmlns:xsi, so that order is swapped too.
                 Editor.Text = Editor.Text.Replace(stArquivoEsb, stArquivoEsbNew)
+                Editor.Text = Editor.Text.Replace("<dr xmlns:xsd=""http://www.w3.org/2001/XMLSchema"" xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance"">", stArquivoEsbNew)
                 Editor.SaveFile(FullNameXml, RichTextBoxStreamType.PlainText)
 
             Catch oERRIO As System.IO.IOException
