@@ -130,21 +130,14 @@ Module SqlServerStandIn
     ' Only sp_executesql is served: its first parameter is the statement, the second declares the
     ' parameters and the rest are their values.
     Private Sub Rpc(ByVal oDb As SqliteConnection, ByVal a() As Byte, ByVal w As BinaryWriter)
+        ' After ALL_HEADERS: 0xFFFF, the procedure's number (10 is sp_executesql) and option flags.
         Dim p As Integer = BitConverter.ToInt32(a, 0)
-        Dim nName As Integer = BitConverter.ToUInt16(a, p)
-        Dim sProc As String
-        If nName = &HFFFF Then
-            sProc = If(BitConverter.ToUInt16(a, p + 2) = 10, "sp_executesql", "")
-            p += 4
-        Else
-            sProc = Encoding.Unicode.GetString(a, p + 2, nName * 2)
-            p += 2 + nName * 2
-        End If
-        p += 2
+        Dim nProc As Integer = If(BitConverter.ToUInt16(a, p) = &HFFFF, BitConverter.ToUInt16(a, p + 2), 0)
+        p += 6
         Dim sSql As String = ""
         Dim oParams As New List(Of SqliteParameter)
         Try
-            If sProc.ToLower() <> "sp_executesql" Then Throw New NotSupportedException("Only sp_executesql is supported.")
+            If nProc <> 10 Then Throw New NotSupportedException("Only sp_executesql is supported.")
             Dim nIndex As Integer = 0
             While p < a.Length
                 Dim sName As String = Encoding.Unicode.GetString(a, p + 1, a(p) * 2)
@@ -168,7 +161,7 @@ Module SqlServerStandIn
         Dim nType As Byte = a(p)
         Dim n As Integer
         Select Case nType
-            Case &HE7, &HEF ' NVARCHAR, NCHAR: max length, collation, length, text
+            Case &HE7 ' NVARCHAR: max length, collation, length, text
                 n = BitConverter.ToUInt16(a, p + 8)
                 p += 10
                 If n = &HFFFF Then Return DBNull.Value

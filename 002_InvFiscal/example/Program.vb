@@ -11,7 +11,7 @@ Module Program
             .StockHeader.FiscalYear = 2024
             .StockHeader.EndDate = New Date(2024, 12, 31)
             .StockHeader.NoStock = False
-            .Stock = {NovoItem("M", "A001", "Açúcar branco", 12.5D, "KG"), NovoItem("P", "B002", "Caixa de cartão", 40D, "UN")}
+            .Stock = {NovoItem(InvFiscal.StockFileStockProductCategory.M, "A001", "Açúcar branco", 12.5D, "KG"), NovoItem(InvFiscal.StockFileStockProductCategory.P, "B002", "Caixa de cartão", 40D, "UN")}
         End With
         If Not oFile.WriteXML(sFile) Then
             Console.WriteLine(oFile.Mensagem)
@@ -31,9 +31,9 @@ Module Program
         Next
     End Sub
 
-    Private Function NovoItem(ByVal sCat As String, ByVal sCod As String, ByVal sDesc As String, ByVal nQtd As Decimal, ByVal sUn As String) As InvFiscal.StockFileStock
+    Private Function NovoItem(ByVal nCat As InvFiscal.StockFileStockProductCategory, ByVal sCod As String, ByVal sDesc As String, ByVal nQtd As Decimal, ByVal sUn As String) As InvFiscal.StockFileStock
         Dim oItem As New InvFiscal.StockFileStock
-        oItem.ProductCategory = [Enum].Parse(GetType(InvFiscal.StockFileStockProductCategory), sCat)
+        oItem.ProductCategory = nCat
         oItem.ProductCode = sCod
         oItem.ProductDescription = sDesc
         oItem.ProductNumberCode = sCod
