@@ -51,6 +51,8 @@ Module SqlServerStandIn
                         Run(oDb, Encoding.Unicode.GetString(aMsg, n, aMsg.Length - n), New List(Of SqliteParameter), w, False)
                     Case &H3 ' RPC
                         Rpc(oDb, aMsg, w)
+                    Case &HE ' Transaction manager request
+                        Transaction(oDb, aMsg, w)
                     Case &H6 ' Attention
                         Done(w, &HFD, &H20, 0, 0)
                     Case Else
@@ -180,6 +182,33 @@ Module SqlServerStandIn
         End Select
         Throw New NotSupportedException("Parameter type 0x" & nType.ToString("X2") & " is not supported.")
     End Function
+
+    ' After ALL_HEADERS, the request: begin (5), commit (7) or rollback (8) of a transaction, run on
+    ' SQLite as BEGIN, COMMIT or ROLLBACK. The reply's ENVCHANGE carries the transaction's descriptor.
+    Private Sub Transaction(ByVal oDb As SqliteConnection, ByVal a() As Byte, ByVal w As BinaryWriter)
+        Dim nRequest As Integer = BitConverter.ToUInt16(a, BitConverter.ToInt32(a, 0))
+        Try
+            Using oCmd As SqliteCommand = oDb.CreateCommand()
+                Select Case nRequest
+                    Case 5 : oCmd.CommandText = "BEGIN"
+                    Case 7 : oCmd.CommandText = "COMMIT"
+                    Case 8 : oCmd.CommandText = "ROLLBACK"
+                    Case Else : Throw New NotSupportedException("Transaction request " & nRequest & " is not supported.")
+                End Select
+                oCmd.ExecuteNonQuery()
+            End Using
+        Catch ex As Exception
+            SendError(w, ex.Message, &HFD)
+            Return
+        End Try
+        Dim aDescriptor() As Byte = {8, 1, 0, 0, 0, 0, 0, 0, 0}
+        If nRequest = 5 Then
+            EnvChange(w, 8, aDescriptor, New Byte() {0})
+        Else
+            EnvChange(w, CByte(nRequest + 2), New Byte() {0}, aDescriptor)
+        End If
+        Done(w, &HFD, 0, 0, 0)
+    End Sub
 
     ' SQL Server's SELECT TOP n ... becomes SQLite's SELECT ... LIMIT n.
     Private Function ToSqlite(ByVal sSql As String) As String

@@ -104,6 +104,21 @@ Public Class BaseDadosTests
     End Sub
 
     <Fact>
+    Public Sub ComandoSQL_NaTransacao_RollbackECommit()
+        Using oConn As New SqlConnection(m_Sql.Ligacao("Transacao"))
+            oConn.Open()
+            Dim oComando As New ComandoSQL(oConn, 30)
+            For Each bCommit As Boolean In {False, True}
+                Dim oTrans As SqlTransaction = oConn.BeginTransaction()
+                Assert.Equal(1, oComando.Execute("INSERT INTO ConfigBig (FieldCFG, ValueCFG) VALUES ('P030', 'x')", oTrans))
+                If bCommit Then oTrans.Commit() Else oTrans.Rollback()
+                Dim oConta As New SqlCommand("SELECT COUNT(*) FROM ConfigBig WHERE FieldCFG = 'P030'", oConn)
+                Assert.Equal(If(bCommit, 1L, 0L), oConta.ExecuteScalar())
+            Next
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TestaLigacao_E_CampoExistetabela()
         Assert.True(Rotinas.TestaLigacao(m_Sql.Ligacao("Ligacao")))
         Assert.False(Rotinas.TestaLigacao("Server=127.0.0.1," & PortaLivre() & ";Database=x;UID=sa;PWD=x;Connect Timeout=3"))

@@ -51,6 +51,8 @@ Public Class RotinasTests
         Assert.Equal("09-03-2024", Rotinas.InverteData("2024-03-09"))
         Assert.Equal("2024-03-09", Rotinas.InverteData("09-03-2024"))
         Assert.Equal("'2024-03-09'", Rotinas.CVDataTextoSQL(New Date(2024, 3, 9)))
+        Assert.Equal("15:30", Rotinas.CVHoraTexto(New Date(2024, 3, 5, 15, 30, 0)))
+        Assert.Equal("'15:30'", Rotinas.CVHoraTextoSQL(New Date(2024, 3, 5, 15, 30, 0)))
     End Sub
 
     <Fact>

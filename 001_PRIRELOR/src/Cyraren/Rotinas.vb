@@ -33,10 +33,10 @@ Public Module Rotinas
     End Function
 
     Public Function CVHoraTextoSQL(dt As Date) As String
-        Return "'" & dt.ToString("hh:mm") & "'"
+        Return "'" & dt.ToString("HH:mm") & "'"
     End Function
     Public Function CVHoraTexto(dt As Date) As String
-        Return dt.ToString("hh:mm")
+        Return dt.ToString("HH:mm")
     End Function
     Public Function CVTextoData(sData As String) As System.DateTime
         'Formato esperado YYYY-MM-DD
