@@ -84,7 +84,7 @@ Public Class BaseDadosTests
     End Sub
 
     <Fact>
-    Public Sub ComandoSQL_ExecutaOuFalha()
+    Public Sub ComandoSQL_ExecutaFalhaENaTransacao()
         Using oConn As New SqlConnection(m_Sql.Ligacao("Comando"))
             oConn.Open()
             Dim oComando As New ComandoSQL(oConn, 30)
@@ -100,14 +100,8 @@ Public Class BaseDadosTests
             Assert.True(oComando.Falhou)
             Assert.StartsWith("ERRO (SQL): ", oComando.Mensagem)
             Assert.Equal(oComando.MensagemErro, sErro)
-        End Using
-    End Sub
 
-    <Fact>
-    Public Sub ComandoSQL_NaTransacao_RollbackECommit()
-        Using oConn As New SqlConnection(m_Sql.Ligacao("Transacao"))
-            oConn.Open()
-            Dim oComando As New ComandoSQL(oConn, 30)
+            ' In the caller's transaction: rolled back, the row is gone; committed, it stays.
             For Each bCommit As Boolean In {False, True}
                 Dim oTrans As SqlTransaction = oConn.BeginTransaction()
                 Assert.Equal(1, oComando.Execute("INSERT INTO ConfigBig (FieldCFG, ValueCFG) VALUES ('P030', 'x')", oTrans))
