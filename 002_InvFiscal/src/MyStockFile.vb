@@ -33,7 +33,7 @@ Public Class MyStockFile
         ' Returns False when any exception is caught; Mensagem is set only on failure and keeps
         ' the last error after a later success.
         ReadXML = True
-        Dim writer As IO.TextReader
+        Dim writer As IO.TextReader = Nothing
         Dim serializer = New System.Xml.Serialization.XmlSerializer(GetType(StockFile))
 
         Try
@@ -52,12 +52,14 @@ Public Class MyStockFile
         Catch ex As Exception
             m_Mensagem = "Erro Geral:" + ex.Message
             ReadXML = False
+        Finally
+            If writer IsNot Nothing Then writer.Close()
         End Try
     End Function
 
     Function WriteXML(ByVal FullNameXml As String) As Boolean
         WriteXML = True
-        Dim writer As IO.StreamWriter
+        Dim writer As IO.StreamWriter = Nothing
         Dim serializer = New System.Xml.Serialization.XmlSerializer(GetType(StockFile))
         ' Code page 28591 is ISO-8859-1 (Latin-1), so characters outside it are not written as
         ' themselves.
@@ -78,6 +80,8 @@ Public Class MyStockFile
         Catch ex As Exception
             m_Mensagem = "Erro Geral:" + ex.Message
             WriteXML = False
+        Finally
+            If writer IsNot Nothing Then writer.Close()
         End Try
     End Function
 End Class

@@ -46,6 +46,8 @@ Public Class MyStockFileTests
         Assert.False(oStock.ReadXML(sOutro))
         Assert.NotEqual("", oStock.Mensagem)
         Assert.Same(oDados, oStock.Dados)
+        ' The failed read has let the file go, so it can be written over.
+        Assert.True(oStock.WriteXML(sOutro))
 
         Assert.False(oStock.WriteXML(Path.Combine(m_Pasta, "naoexiste", "stock.xml")))
         Assert.StartsWith("Erro IO:", oStock.Mensagem)
