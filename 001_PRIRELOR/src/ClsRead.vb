@@ -165,10 +165,11 @@ Public Class ClsRead
 
         ReadFile = True
 
+        Dim fsInput As FileStream = Nothing
         Try
             ' The file is always named SAFTv5.txt inside m_Path. FileShare.Read lets other
             ' processes read it at the same time.
-            Dim fsInput As FileStream = New FileStream(m_Path & "\SAFTv5.txt", _
+            fsInput = New FileStream(m_Path & "\SAFTv5.txt", _
           FileMode.Open, FileAccess.Read, FileShare.Read)
 
             Dim m_FileStream As StreamReader = New StreamReader(fsInput, System.Text.Encoding.Default)
@@ -189,7 +190,8 @@ Public Class ClsRead
                 ' Only lines with "=" in the third position are records; other lines are skipped.
                 ' A record holds a two-character key, "=", a ten-character code in positions 3 to
                 ' 12, and the value from position 14. Position 13 is never read.
-                If m_Line.Substring(2, 1) = "=" Then
+                ' Lines shorter than 14 characters, blank ones too, are skipped as well.
+                If m_Line.Length >= 14 AndAlso m_Line.Substring(2, 1) = "=" Then
                     m_Number = m_Line.Substring(0, 2)
                     m_Secur = m_Line.Substring(3, 10)
                     m_ValueTemp = m_Line.Substring(14)
@@ -238,6 +240,8 @@ Public Class ClsRead
         Catch ioEx As IOException
             m_Mensagem = "ERRO AO ABRIR SAFTv5.txt >" + ioEx.Message
             ReadFile = False
+        Finally
+            If fsInput IsNot Nothing Then fsInput.Close()
         End Try
     End Function
     ''' <summary>
@@ -361,6 +365,8 @@ Public Class ClsRead
         Catch ex As Exception
             bOK = False
             m_Mensagem = "Carregar parametros:" + ex.Message
+        Finally
+            SQLConnect.Close()
         End Try
         Return bOK
     End Function

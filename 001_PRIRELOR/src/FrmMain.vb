@@ -255,6 +255,8 @@ Partial Public Class FrmMain
             ' Any failure while reading rows or building the header skips the file write.
             bOK = False
             MsgBox(ex.Message)
+        Finally
+            cn.Close()
         End Try
 
         If bOK Then

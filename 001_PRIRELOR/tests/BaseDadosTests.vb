@@ -71,7 +71,9 @@ Public Class BaseDadosTests
         For Each sLinha As String In {"SF_CY|Matosinhos", "SF_NU|42", "SF_ES|Loja Norte", "SF_TE|2", "XX_ES|Outra"}
             m_Sql.Inserir("Config", "ConfigParam", sLinha.Split("|"c))
         Next
-        Dim oRead As New ClsRead(m_Sql.Ligacao("Config"), "FACT", "/inicial")
+        ' Each load gives its connection back, so two go through a pool of one.
+        Dim oRead As New ClsRead(m_Sql.Ligacao("Config") & ";Max Pool Size=1", "FACT", "/inicial")
+        Assert.True(oRead.GetDados())
         Assert.True(oRead.GetDados())
         Assert.Equal({"Empresa Exemplo Lda", "123456789", "7.1", "Rua Direita 10", "4000-123", "Porto", "/dados/saft", "Matosinhos", "42", "Loja Norte"},
                      {oRead.Empresa, oRead.NIF, oRead.Versao, oRead.Morada, oRead.CPostal.Trim, oRead.Cidade, oRead.PathFile, oRead.CSCity, oRead.CSNumero, oRead.Estabelecimento})

@@ -19,6 +19,8 @@ Public Class ClsReadTests
     Public Sub GetDadosCTB_LeSaftAssinado()
         EscreverSaft("01=Empresa Exemplo Lda", "02=Rua Direita 10", "03=Porto", "04=4000-123", "05=123456789",
                      "06=Matosinhos", "07=42", "08=1Loja Norte", "99=2023")
+        ' A blank line and a line too short for a record are skipped.
+        File.AppendAllText(Path.Combine(m_Pasta, "SAFTv5.txt"), vbCrLf & "01=" & vbCrLf)
         Dim oRead As New ClsRead("", "ctb", m_Pasta)
         Assert.True(oRead.GetDados())
         Assert.Equal({"Empresa Exemplo Lda", "Rua Direita 10", "Porto", "4000-123", "123456789", "Matosinhos", "42", "Loja Norte"},
