@@ -93,7 +93,7 @@ Partial Public Class FrmMain
     End Function
 
 
-    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles bt_Go.Click
+    Private Sub bt_Go_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles bt_Go.Click
         Call Criar_DeclRecap()
         ' The form closes whether or not the file was written. Any error has already been shown in
         ' a message box.
@@ -127,7 +127,7 @@ Partial Public Class FrmMain
 
     Private Function Criar_DeclRecap() As Boolean
         Dim bOK As Boolean = True
-        Dim prireLor As SqlClient.SqlDataReader = Nothing
+        Dim rdRecap As SqlClient.SqlDataReader = Nothing
         Dim cmdExecIVA As SqlClient.SqlCommand = Nothing
 
         Dim cn As SqlClient.SqlConnection
@@ -153,12 +153,6 @@ Partial Public Class FrmMain
             " WHERE R.Ano = " & CInt(m_AnoDR) & _
             " AND R.Mes = @Mes"
 
-        Dim vValor01 As Long
-        Dim vValor11 As Long
-
-        vValor01 = 0
-        vValor11 = 0
-
         Dim oDR As dr
         oDR = New dr
 
@@ -170,7 +164,7 @@ Partial Public Class FrmMain
                 .CommandType = CommandType.Text
                 .CommandTimeout = 360
                 .Parameters.AddWithValue("@Mes", m_MesDR)
-                prireLor = .ExecuteReader
+                rdRecap = .ExecuteReader
             End With
 
             'Rosto
@@ -199,14 +193,14 @@ Partial Public Class FrmMain
             Dim VTotal05 As Integer = 0
             Dim VTotalV As Integer = 0
 
-            Do While prireLor.Read
+            Do While rdRecap.Read
                 ' Concatenating with "" turns DBNull into an empty string. That string then fails
                 ' conversion to Short or Integer, the Catch below handles it, and no file is
                 ' written.
-                vTipo = "" & prireLor.GetValue(prireLor.GetOrdinal("Tipo"))
-                vValor = "" & prireLor.GetValue(prireLor.GetOrdinal("ValorInt"))
-                vPais = "" & prireLor.GetValue(prireLor.GetOrdinal("Pais"))
-                vNIF = "" & prireLor.GetValue(prireLor.GetOrdinal("NIF"))
+                vTipo = "" & rdRecap.GetValue(rdRecap.GetOrdinal("Tipo"))
+                vValor = "" & rdRecap.GetValue(rdRecap.GetOrdinal("ValorInt"))
+                vPais = "" & rdRecap.GetValue(rdRecap.GetOrdinal("Pais"))
+                vNIF = "" & rdRecap.GetValue(rdRecap.GetOrdinal("NIF"))
 
                 'Quadro 4 - table
                 If vCont = 0 Then
@@ -249,7 +243,7 @@ Partial Public Class FrmMain
             oDR.rosto.quadro06.f1 = ""
        
             bOK = True
-            prireLor.Close()
+            rdRecap.Close()
 
         Catch ex As Exception
             ' Any failure while reading rows or building the header skips the file write.
@@ -291,12 +285,12 @@ Partial Public Class FrmMain
         Dim i As Integer
 
         sRet = s
-        ' Characters are paired by position: character i of sCarOk becomes character i of sCarErr.
+        ' Characters are paired by position: character i of sCarErr becomes character i of sCarOk.
         ' Both strings must keep the same length (39), or Substring throws. ª and º become dots.
-        sCarOk = "àáãâéèêíìîóòõôúúüùûçªºÁÀÃÂÉÈÊÍÌÎÓÒÕÔÚÙÛ"
-        sCarErr = "aaaaeeeiiioooouuuuuc..AAAAEEEIIIOOOOUUU"
-        For i = 0 To sCarOk.Length - 1
-            sRet = sRet.Replace(sCarOk.Substring(i, 1), sCarErr.Substring(i, 1))
+        sCarErr = "àáãâéèêíìîóòõôúúüùûçªºÁÀÃÂÉÈÊÍÌÎÓÒÕÔÚÙÛ"
+        sCarOk = "aaaaeeeiiioooouuuuuc..AAAAEEEIIIOOOOUUU"
+        For i = 0 To sCarErr.Length - 1
+            sRet = sRet.Replace(sCarErr.Substring(i, 1), sCarOk.Substring(i, 1))
         Next
 
         Return sRet
