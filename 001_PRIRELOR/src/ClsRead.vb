@@ -297,11 +297,11 @@ Public Class ClsRead
             If m_SQLDReader.Read = True Then
                 ' Prefixing an empty string turns a NULL column into an empty string, so the
                 ' String assignment does not fail.
-                m_Empresa = "" & CType("", String) & m_SQLDReader.GetValue(m_SQLDReader.GetOrdinal("Empresa"))
-                m_NIF = "" & CType("", String) & m_SQLDReader.GetValue(m_SQLDReader.GetOrdinal("NIF"))
-                m_Versao = "" & CType("", String) & m_SQLDReader.GetValue(m_SQLDReader.GetOrdinal("Versao"))
-                m_Morada = "" & CType("", String) & m_SQLDReader.GetValue(m_SQLDReader.GetOrdinal("MoradaEmpresa"))
-                m_CPostal = "" & CType("", String) & m_SQLDReader.GetValue(m_SQLDReader.GetOrdinal("CodPostalEmpresa"))
+                m_Empresa = "" & m_SQLDReader.GetValue(m_SQLDReader.GetOrdinal("Empresa"))
+                m_NIF = "" & m_SQLDReader.GetValue(m_SQLDReader.GetOrdinal("NIF"))
+                m_Versao = "" & m_SQLDReader.GetValue(m_SQLDReader.GetOrdinal("Versao"))
+                m_Morada = "" & m_SQLDReader.GetValue(m_SQLDReader.GetOrdinal("MoradaEmpresa"))
+                m_CPostal = "" & m_SQLDReader.GetValue(m_SQLDReader.GetOrdinal("CodPostalEmpresa"))
                 m_Pais = "PT"
                 ' CodPostalEmpresa is split by position: an eight-character postal code, one
                 ' separator character, then the city. For example, "4000-123 Porto" gives CPostal
@@ -324,7 +324,7 @@ Public Class ClsRead
             If m_SQLDReader.Read = True Then
                 ' The P010 row replaces the path given to the constructor. Without that row, the
                 ' constructor path stays in use.
-                m_Path = ("" & CType("", String) & m_SQLDReader.GetValue(m_SQLDReader.GetOrdinal("ValueCFG"))).Trim
+                m_Path = ("" & m_SQLDReader.GetValue(m_SQLDReader.GetOrdinal("ValueCFG"))).Trim
             End If
             m_SQLDReader.Close()
 
@@ -344,16 +344,16 @@ Public Class ClsRead
             ' Rows with other SF_ keys are ignored. If a key appears twice, the last row read
             ' wins. A non-numeric SF_TE fails the whole load, but values already read stay set.
             Do While m_SQLDReader.Read = True
-                m_Field = ("" & CType("", String) & m_SQLDReader.GetValue(m_SQLDReader.GetOrdinal("FieldCFG"))).Trim
+                m_Field = ("" & m_SQLDReader.GetValue(m_SQLDReader.GetOrdinal("FieldCFG"))).Trim
                 Select Case m_Field
                     Case "SF_CY"
-                        m_CSCity = ("" & CType("", String) & m_SQLDReader.GetValue(m_SQLDReader.GetOrdinal("ValueCFG"))).Trim
+                        m_CSCity = ("" & m_SQLDReader.GetValue(m_SQLDReader.GetOrdinal("ValueCFG"))).Trim
                     Case "SF_NU"
-                        m_CSNumero = ("" & CType("", String) & m_SQLDReader.GetValue(m_SQLDReader.GetOrdinal("ValueCFG"))).Trim
+                        m_CSNumero = ("" & m_SQLDReader.GetValue(m_SQLDReader.GetOrdinal("ValueCFG"))).Trim
                     Case "SF_ES"
-                        m_Estabelecimento = ("" & CType("", String) & m_SQLDReader.GetValue(m_SQLDReader.GetOrdinal("ValueCFG"))).Trim
+                        m_Estabelecimento = ("" & m_SQLDReader.GetValue(m_SQLDReader.GetOrdinal("ValueCFG"))).Trim
                     Case "SF_TE"
-                        m_TipoSistema = CInt("" & CType("", String) & m_SQLDReader.GetValue(m_SQLDReader.GetOrdinal("ValueCFG")))
+                        m_TipoSistema = CInt("" & m_SQLDReader.GetValue(m_SQLDReader.GetOrdinal("ValueCFG")))
                 End Select
             Loop
             m_SQLDReader.Close()
