@@ -56,14 +56,9 @@ Public Class ComandoSQL
 
         Try
 
-            Dim cmdtemp As SqlClient.SqlCommand
+            Me.m_Cmd.CommandText = CmdSQL
 
-            cmdtemp = Me.m_Cmd
-            cmdtemp.CommandText = CmdSQL
-
-            Execute = cmdtemp.ExecuteNonQuery
-
-            cmdtemp = Nothing
+            Execute = Me.m_Cmd.ExecuteNonQuery
 
             RaiseEvent OnExecute(Execute)
 

@@ -83,27 +83,21 @@ Public Module Rotinas
 
     Public Function CVTextoSQL(ByVal sCampo As String) As String
 
-        Dim nRet As String
-
         sCampo = sCampo.Replace("'", "´")
-        nRet = "'" & sCampo & "'"
 
-        Return nRet
+        Return "'" & sCampo & "'"
     End Function
     Public Function CVTextoLeftSQL(ByVal Campo As String, iLen As Int16) As String
 
-        Dim nRet As String
-
         Campo = Left(Campo, iLen)
         Campo = Campo.Replace("'", "´")
-        nRet = "'" & Campo & "'" ' estes apostrofes não eram colocados, pelo que os textos tinham de terminar com um apostrofe.....
 
-        Return nRet
+        Return "'" & Campo & "'" ' estes apostrofes não eram colocados, pelo que os textos tinham de terminar com um apostrofe.....
     End Function
     Public Function CVReverteSQL(ByRef Campo As String) As String
 
         Campo = Campo.Replace("´", "'")
-        Return "" & Campo & ""
+        Return Campo
 
     End Function
 
@@ -238,20 +232,20 @@ Public Module Rotinas
 
         Try
             Retorno = ""
-            nPos = InStr(1, UCase(sconn), UCase("DATABASE="))
+            nPos = InStr(1, UCase(sconn), "DATABASE=")
             If nPos > 0 Then
-                nAteAqui = InStr(nPos + Len(UCase("DATABASE=")), sconn, ";")
+                nAteAqui = InStr(nPos + Len("DATABASE="), sconn, ";")
                 If nAteAqui > 0 Then
-                    Retorno = Mid(sconn, 1, nPos - 1) & "DATABASE=" & sdataBase & "" & Mid(sconn, nAteAqui)
+                    Retorno = Mid(sconn, 1, nPos - 1) & "DATABASE=" & sdataBase & Mid(sconn, nAteAqui)
                 Else
-                    Retorno = Mid(sconn, 1, nPos - 1) & "DATABASE=" & sdataBase & ""
+                    Retorno = Mid(sconn, 1, nPos - 1) & "DATABASE=" & sdataBase
                 End If
             Else
                 Retorno = Trim(sconn)
                 If Mid(Retorno, Len(Retorno), 1) <> ";" Then
                     Retorno = Retorno & ";"
                 End If
-                Retorno = Retorno & "DATABASE=" & sdataBase & ""
+                Retorno = Retorno & "DATABASE=" & sdataBase
             End If
         Catch ex As Exception
             Retorno = ""
@@ -275,7 +269,7 @@ Public Module Rotinas
         Try
 
 
-            nPos = InStr(1, UCase(sLinha), UCase("SERVER="))
+            nPos = InStr(1, UCase(sLinha), "SERVER=")
             If nPos > 0 Then
                 nAteAqui = InStr(nPos, sLinha, ";")
                 If nAteAqui > 0 Then
@@ -284,7 +278,7 @@ Public Module Rotinas
                     Servidor = Mid(sLinha, (nPos + 7))
                 End If
             End If
-            nPos = InStr(1, UCase(sLinha), UCase("UID="))
+            nPos = InStr(1, UCase(sLinha), "UID=")
             If nPos > 0 Then
                 nAteAqui = InStr(nPos, sLinha, ";")
                 If nAteAqui > 0 Then
@@ -294,7 +288,7 @@ Public Module Rotinas
                 End If
             End If
 
-            nPos = InStr(1, UCase(sLinha), UCase("PWD="))
+            nPos = InStr(1, UCase(sLinha), "PWD=")
             If nPos > 0 Then
                 nAteAqui = InStr(nPos, sLinha, ";")
                 If nAteAqui > 0 Then
@@ -304,7 +298,7 @@ Public Module Rotinas
                 End If
             End If
 
-            nPos = InStr(1, UCase(sLinha), UCase("DATABASE="))
+            nPos = InStr(1, UCase(sLinha), "DATABASE=")
             If nPos > 0 Then
 
                 nAteAqui = InStr(nPos, sLinha, ";")
