@@ -54,9 +54,9 @@ Module Arranque
                 ' Stop6.txt exists in the program folder while the form is open. Application.Run
                 ' blocks until the form closes, and the file is deleted after that.
                 sPath = My.Application.Info.DirectoryPath & "\Stop6.txt"
-                Dim xmlFile As IO.StreamWriter = IO.File.CreateText(sPath)
-                xmlFile.WriteLine("ENTRADA")
-                xmlFile.Close()
+                Dim stopFile As IO.StreamWriter = IO.File.CreateText(sPath)
+                stopFile.WriteLine("ENTRADA")
+                stopFile.Close()
 
                 System.Windows.Forms.Application.Run(New FrmMain(sConnect:=oSqlCon.ConnectionString, sNif:=sNifDR, sAno:=sAnoDR, sMes:=sMesDR))
 

@@ -33,16 +33,16 @@ Public Class MyStockFile
         ' Returns False when any exception is caught; Mensagem is set only on failure and keeps
         ' the last error after a later success.
         ReadXML = True
-        Dim writer As IO.TextReader = Nothing
+        Dim reader As IO.TextReader = Nothing
         Dim serializer = New System.Xml.Serialization.XmlSerializer(GetType(StockFile))
 
         Try
             ' The file is read in ISO-8859-1, the encoding WriteXML writes it in.
-            writer = New IO.StreamReader(FullNameXml, Text.Encoding.GetEncoding(28591))
+            reader = New IO.StreamReader(FullNameXml, Text.Encoding.GetEncoding(28591))
             ' Dados is replaced only after a successful parse, so a failed read keeps the previous
             ' data.
-            m_dados = serializer.Deserialize(writer)
-            writer.Close()
+            m_dados = serializer.Deserialize(reader)
+            reader.Close()
         Catch ex As IO.IOException
             m_Mensagem = "Erro IO:" + ex.Message
             ReadXML = False
@@ -53,7 +53,7 @@ Public Class MyStockFile
             m_Mensagem = "Erro Geral:" + ex.Message
             ReadXML = False
         Finally
-            If writer IsNot Nothing Then writer.Close()
+            If reader IsNot Nothing Then reader.Close()
         End Try
     End Function
 
